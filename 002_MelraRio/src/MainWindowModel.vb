@@ -396,7 +396,7 @@ Public Class MainWindowModel
             CurrentPage = CurWelcomePage
             CurrentPageControl = enPages.WelcomePage
         ElseIf CurrentPageControl = enPages.PasswordPage Then
-            If Licence IsNot Nothing Then
+            If CurLicencePage IsNot Nothing Then
                 CurrentPage = CurLicencePage
                 CurrentPageControl = enPages.LicencePage
             Else
