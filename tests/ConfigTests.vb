@@ -123,4 +123,12 @@ Public Class ConfigTests
         Assert.NotEmpty(Convert.FromBase64String(stored))
     End Sub
 
+    <Fact>
+    Public Sub AppManifest_IsEmbeddedUnderTheNameFnCompileReads()
+        Dim asm = GetType(XML).Assembly
+        Using s = asm.GetManifestResourceStream($"{asm.GetName.Name}.app.manifest")
+            Assert.Contains("requireAdministrator", New IO.StreamReader(s).ReadToEnd)
+        End Using
+    End Sub
+
 End Class
