@@ -1,6 +1,6 @@
 ''' <summary>
 ''' What runs under Mono: the configuration's three XML shapes through XML and the ShouldSerialize
-''' rules, CloneWithoutFileGroup, and AES_Encrypt as the password check uses it.
+''' rules, CloneWithoutFileGroup, AES_Encrypt as the password check uses it, and the embedded app.manifest.
 ''' </summary>
 Public Class ConfigTests
 
