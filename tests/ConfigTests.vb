@@ -64,6 +64,7 @@ Public Class ConfigTests
     Public Sub InstallShape_CarriesTheZipListInsteadOfTheSources()
         Dim config = NewFilledConfig()
         config.IsInInstallMode = True
+        config.Run.Add(New BrinerenFileRun With {.FileName = "{app}\before.exe", .RunBeforeInstall = True, .RunAfterInstall = False, .WaitToCloseTime = 0})
         Dim bytes = XML.NewSerialize(config)
         Dim doc = Parse(bytes)
         AssertElements(doc, "SetupName,InstallFiles,FileCount,Password,RequiresDotNetCoreVersion,Run,COMRegister,GACRegister",
@@ -78,6 +79,8 @@ Public Class ConfigTests
         Assert.Equal(4L, back.FileCount)
         Assert.Equal("Setup.exe", back.SetupName)
         Assert.Empty(back.Files)
+        ' The run settings read back as set: the default entry runs after install only and waits 60 s.
+        Assert.Equal({"False,True,60", "True,False,0"}, back.Run.Select(Function(x) $"{x.RunBeforeInstall},{x.RunAfterInstall},{x.WaitToCloseTime}"))
     End Sub
 
     <Fact>

@@ -39,10 +39,11 @@ Public Class BrinerenFileRun
         End Set
     End Property
     ''' <summary>
-    ''' Default is 60. The element is left out when the value is zero or negative.
+    ''' Default is 60. The element is left out when the value is negative, so a zero (no wait) reads
+    ''' back as zero.
     ''' </summary>
     Function ShouldSerializeWaitToCloseTime() As Boolean
-        Return WaitToCloseTime > 0
+        Return WaitToCloseTime >= 0
     End Function
     Private m_FileName As String
     Public Property FileName() As String
@@ -71,12 +72,13 @@ Public Class BrinerenFileRun
         Return Not String.IsNullOrWhiteSpace(Args)
     End Function
     ''' <summary>
-    ''' Each run flag is written only when True.
+    ''' Each run flag is written only when it differs from its default: RunBeforeInstall when True,
+    ''' RunAfterInstall (default True) when False.
     ''' </summary>
     Function ShouldSerializeRunBeforeInstall() As Boolean
         Return RunBeforeInstall
     End Function
     Function ShouldSerializeRunAfterInstall() As Boolean
-        Return RunAfterInstall
+        Return Not RunAfterInstall
     End Function
 End Class
