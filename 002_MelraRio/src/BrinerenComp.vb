@@ -54,13 +54,14 @@ Public Class BrinerenComp
                 uninstallDirPath = GetUninstallerDirectoryPath.TrimEnd("\") & "\Uninstaller.exe"
             Else
                 CurrentConfig.SetupName = System.IO.Path.GetFileName(CurrentConfig.OutPutFile)
-                If CurrentConfig.AutoIncrementSetupVersion Then
+                ' An empty version is not incremented: it gets the default below.
+                If CurrentConfig.AutoIncrementSetupVersion AndAlso CurrentConfig.SetupVersion <> Nothing Then
                     ' Carries at 9999 per part, e.g. 1.2.9999.9999 becomes 1.3.0.0. Missing parts
-                    ' of a two- or three-part version read as -1, and the constructor at 66
-                    ' rejects negative components, which ends in the Catch block.
+                    ' of a two- or three-part version read as -1 and become 0, e.g. 1.2 gives
+                    ' 1.2.0.0.
                     Dim VerActual As New Version(CurrentConfig.SetupVersion)
                     Dim Rev As Long = VerActual.Revision + 1
-                    Dim Build As Long = VerActual.Build
+                    Dim Build As Long = Math.Max(VerActual.Build, 0)
                     Dim Minor As Long = VerActual.Minor
                     Dim Major As Long = VerActual.Major
                     If Rev > 9999 Then
@@ -208,8 +209,8 @@ Public Class BrinerenComp
                     ' uses the icon.ico it wrote.
                     If bUninstallCreation OrElse LCase(Path.GetExtension(NewConfig.AppIcon)) = ".ico" Then
                         ' The trailing space keeps this option apart from the manifest option in
-                        ' Params.
-                        Icon = "/win32icon:" & NewConfig.AppIcon & " "
+                        ' Params, and the quotes keep a path with spaces in one option.
+                        Icon = "/win32icon:""" & NewConfig.AppIcon & """ "
                         If bUninstallCreation = False Then
                             Dim aIcon = File.ReadAllBytes(NewConfig.AppIcon)
                             aIcon = Zip(aIcon)
@@ -229,7 +230,7 @@ Public Class BrinerenComp
                     End Using
                 End Using
                 If ManifestTempPath <> Nothing AndAlso File.Exists(ManifestTempPath) Then
-                    ManifestTempPath = "/win32manifest:" & ManifestTempPath & " "
+                    ManifestTempPath = "/win32manifest:""" & ManifestTempPath & """ "
                 End If
             End If
             ' When neither option is set, Params is an empty string.
@@ -369,8 +370,8 @@ Public Class BrinerenComp
 
             Console.WriteLine("Compiling...")
 5000:       CResults = CodeProvider.CompileAssemblyFromSource(CParams, sb.ToString)
-            ' Errors also holds warnings, so a warning alone makes this return False.
-            If CResults.Errors.Count Then
+            ' Errors also holds warnings; only errors make this return False.
+            If CResults.Errors.HasErrors Then
                 Me.CompilerErrors = CResults.Errors
                 Dim Erros As String = Nothing
                 For Each err As CompilerError In CompilerErrors
@@ -443,10 +444,10 @@ Public Class BrinerenComp
                                 Next
                                 'Marcar para registrar automaticamente o assembly a ser processada.
                                 If Item.GACRegister Then
-                                    ' GAC paths are built for every file already in Source,
-                                    ' including files from earlier items of the same group.
+                                    ' GAC paths are built for this item's files only, not for
+                                    ' files of earlier items of the same group.
                                     For Each dr In NewFileOrganizer.Dirs
-                                        For Each FiltADD In NewFileOrganizer.Source
+                                        For Each FiltADD In Files
                                             Dim CheckToAdd As String = IO.Path.Combine(dr, IO.Path.GetFileName(FiltADD))
                                             ' The comparison ignores case, so each path is added
                                             ' once.
