@@ -270,13 +270,13 @@ Public Module mShared
 				Dim sWinRoot As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Windows), "Microsoft.NET")
 				If Environment.Is64BitOperatingSystem Then
 					sWinRoot = IO.Path.Combine(sWinRoot, "Framework64")
-					If Not Directory.Exists(sWinRoot) Then sWinRoot = IO.Path.Combine(sWinRoot, "Framework")
+					If Not Directory.Exists(sWinRoot) Then sWinRoot = IO.Path.Combine(IO.Path.GetDirectoryName(sWinRoot), "Framework")
 				Else
 					sWinRoot = IO.Path.Combine(sWinRoot, "Framework")
 				End If
-				InstallUtilPath = IO.Path.Combine(sWinRoot, "InstallUtil.exe")
+				InstallUtilPath = IO.Path.Combine(sWinRoot, "v4.0.30319", "InstallUtil.exe")
 			End If
-			sRet = Replace(sRet, "{InstallUtil}", InstallUtilPath, 1, -1, CompareMethod.Binary)
+			sRet = Replace(sRet, "{InstallUtil}", InstallUtilPath, 1, -1, CompareMethod.Text)
 		End If
 		'{InstallUtil}>
 		'<{GetFileHash}
@@ -424,7 +424,10 @@ Public Module mShared
 			Dim aBuffer = New Byte(dataLength - 1) {}
 			memstream.Position = 0
 			Using inZipStream As New GZipStream(memstream, CompressionMode.Decompress)
-				inZipStream.Read(aBuffer, 0, aBuffer.Length)
+				' One Read may return less than the whole; CopyTo reads to the end of the data.
+				Using outStream As New MemoryStream(aBuffer)
+					inZipStream.CopyTo(outStream)
+				End Using
 			End Using
 			Return aBuffer
 		End Using
@@ -554,11 +557,12 @@ Public Module mShared
 	''' Blocks until regsvr32 exits and returns its exit code.
 	''' </summary>
 	Private Function ProcStartRegsvr32(sReg As String, args As String) As Integer
-		Dim OC As Process = Process.Start(New ProcessStartInfo(sReg, args) With {
+		Using OC As Process = Process.Start(New ProcessStartInfo(sReg, args) With {
 							.UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardOutput = True
 						})
-		OC.WaitForExit()
-		Return OC.ExitCode
+			OC.WaitForExit()
+			Return OC.ExitCode
+		End Using
 	End Function
 	''' <summary>
 	''' Keeps a per-file reference count as a DWORD under HKLM, and nValue is the change to apply. A
@@ -615,20 +619,21 @@ Public Module mShared
 			Dim oProc As Process = Process.Start(New ProcessStartInfo("dotnet", "--list-runtimes") With {
 							.UseShellExecute = False, .RedirectStandardOutput = True
 						})
+			' The output is read before waiting, so a full pipe cannot block dotnet.
+			Dim sOutput As String = oProc.StandardOutput.ReadToEnd
 			oProc.WaitForExit()
 			If oProc.ExitCode = 0 Then
 				Using oReader As StreamReader = oProc.StandardOutput
-					Dim sOutput As String = oReader.ReadToEnd
 					If sOutput <> Nothing AndAlso sOutput.Length > 0 Then
 						Dim sLines() As String = sOutput.Split(Environment.NewLine.ToArray, StringSplitOptions.RemoveEmptyEntries)
 						For Each sLine As String In sLines
 							If sLine.Contains("NETCore") Then
-								' Only the first digit of a matching line is compared. For
-								' "Microsoft.NETCore.App 6.0.25 [...]" that digit is 6. When it
-								' differs, the next line is tried.
+								' The major number at the first digit of a matching line is
+								' compared. For "Microsoft.NETCore.App 10.0.1 [...]" it is 10.
+								' When it differs, the next line is tried.
 								For Each [cChar] As Char In sLine
 									If Char.IsDigit([cChar]) Then
-										If Integer.Parse(CStr([cChar])) <> major Then
+										If Integer.Parse(sLine.Substring(sLine.IndexOf([cChar])).Split("."c)(0)) <> major Then
 											Exit For
 										End If
 										Return True
@@ -654,10 +659,11 @@ Public Module mShared
 			Dim oProc As Process = Process.Start(New ProcessStartInfo("dotnet", "--list-runtimes") With {
 							.UseShellExecute = False, .RedirectStandardOutput = True, .CreateNoWindow = True
 						})
+			' The output is read before waiting, so a full pipe cannot block dotnet.
+			Dim sOutput As String = oProc.StandardOutput.ReadToEnd
 			oProc.WaitForExit()
 			If oProc.ExitCode = 0 Then
 				Using oReader As StreamReader = oProc.StandardOutput
-					Dim sOutput As String = oReader.ReadToEnd
 					If sOutput <> Nothing AndAlso sOutput.Length > 0 AndAlso sOutput.Contains("NETCore") Then
 						Return sOutput
 					End If
