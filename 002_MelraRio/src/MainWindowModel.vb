@@ -759,14 +759,11 @@ Public Class MainWindowModel
                         ' instead of tags.
                         CurrentConfig.COMRegister(iCom) = sFileCOM
                         If IO.File.Exists(sFileCOM) Then
-                            ' After a first failure the file goes to sRemoveCOM whatever the
-                            ' second attempt returns. Only files registered on the first try stay
-                            ' in COMRegister, and those are the only ones uninstall tries to
-                            ' unregister.
+                            ' After a first failure registration is tried once more. Only files
+                            ' that fail both attempts go to sRemoveCOM; the registered ones stay
+                            ' in COMRegister, and those are the ones uninstall unregisters.
                             If Not TryRegOrUnRegCom(sFileCOM, True) Then
-                                If TryRegOrUnRegCom(sFileCOM, True) Then
-                                    sRemoveCOM.Add(sFileCOM)
-                                Else
+                                If Not TryRegOrUnRegCom(sFileCOM, True) Then
                                     sRemoveCOM.Add(sFileCOM)
                                 End If
                             End If
@@ -1014,11 +1011,13 @@ Public Class MainWindowModel
                                     Try
                                         Dim p As Process = Process.Start(sFile, FnTrataTags(Trim(sFileRun.Args)))
                                         ' WaitToCloseTime is configured in seconds and converted
-                                        ' in place to milliseconds. For example, 30 becomes 30000.
+                                        ' to milliseconds for the wait. For example, 30 becomes
+                                        ' 30000; the setting itself is kept, as an entry that also
+                                        ' ran before install must not be converted twice.
                                         ' A value of zero makes WaitForExit return at once. Any
                                         ' exception from the start or the wait is ignored.
-                                        If sFileRun.WaitToCloseTime > 0 Then sFileRun.WaitToCloseTime = sFileRun.WaitToCloseTime * 1000
-                                        p.WaitForExit(sFileRun.WaitToCloseTime)
+                                        Dim nWaitTime As Integer = If(sFileRun.WaitToCloseTime > 0, sFileRun.WaitToCloseTime * 1000, sFileRun.WaitToCloseTime)
+                                        p.WaitForExit(nWaitTime)
                                     Catch ex As Exception
 
                                     End Try
@@ -1173,6 +1172,7 @@ Public Class MainWindowModel
                         ' string value, which matches the string default "0".
                         Dim nCountReg As Long = FnNuloZero(rkApp.GetValue("nCountReg", "0"))
                         rkApp.SetValue("nCountReg", nCountReg + 1)
+                        rkApp.Close()
 
                     End Using
                 End If
@@ -1219,10 +1219,10 @@ Public Class MainWindowModel
                         If IO.File.Exists(sFile) Then
                             Try
                                 Dim p As Process = Process.Start(sFile, FnTrataTags(Trim(sFileRun.Args)))
-                                ' The configured seconds are converted in place to milliseconds
-                                ' for WaitForExit, and zero means no wait.
-                                If sFileRun.WaitToCloseTime > 0 Then sFileRun.WaitToCloseTime = sFileRun.WaitToCloseTime * 1000
-                                p.WaitForExit(sFileRun.WaitToCloseTime)
+                                ' The configured seconds are converted to milliseconds for
+                                ' WaitForExit, and zero means no wait.
+                                Dim nWaitTime As Integer = If(sFileRun.WaitToCloseTime > 0, sFileRun.WaitToCloseTime * 1000, sFileRun.WaitToCloseTime)
+                                p.WaitForExit(nWaitTime)
                             Catch ex As Exception
                             End Try
                         End If
@@ -1484,7 +1484,7 @@ Public Class MainWindowModel
                     If srv.Uninstall Then
                         Dim AppUnSrvDom As AppDomain = Nothing
                         Try
-                            If IO.File.Exists(srv.FilePath) Then
+                            If IO.File.Exists(FnTrataTags(srv.FilePath)) Then
                                 Message = "Removendo Serviço..."
                                 TextLog &= Message & vbCrLf
                                 AppUnSrvDom = AppDomain.CreateDomain("UninstallerDomain")
@@ -1528,10 +1528,10 @@ Public Class MainWindowModel
                         If IO.File.Exists(sFile) Then
                             Try
                                 Dim p As Process = Process.Start(sFile, FnTrataTags(Trim(sFileRun.Args)))
-                                ' The seconds are turned into milliseconds in place, as in the
-                                ' install routines.
-                                If sFileRun.WaitToCloseTime > 0 Then sFileRun.WaitToCloseTime = sFileRun.WaitToCloseTime * 1000
-                                p.WaitForExit(sFileRun.WaitToCloseTime)
+                                ' The seconds are turned into milliseconds, as in the install
+                                ' routines.
+                                Dim nWaitTime As Integer = If(sFileRun.WaitToCloseTime > 0, sFileRun.WaitToCloseTime * 1000, sFileRun.WaitToCloseTime)
+                                p.WaitForExit(nWaitTime)
                             Catch ex As Exception
                             End Try
                         End If
@@ -1714,8 +1714,8 @@ Public Class MainWindowModel
                         If IO.File.Exists(sFile) Then
                             Try
                                 Dim p As Process = Process.Start(sFile, FnTrataTags(Trim(sFileRun.Args)))
-                                If sFileRun.WaitToCloseTime > 0 Then sFileRun.WaitToCloseTime = sFileRun.WaitToCloseTime * 1000
-                                p.WaitForExit(sFileRun.WaitToCloseTime)
+                                Dim nWaitTime As Integer = If(sFileRun.WaitToCloseTime > 0, sFileRun.WaitToCloseTime * 1000, sFileRun.WaitToCloseTime)
+                                p.WaitForExit(nWaitTime)
                             Catch ex As Exception
                             End Try
                         End If
