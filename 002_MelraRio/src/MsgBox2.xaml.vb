@@ -107,14 +107,16 @@ Public Module MsgBox2Module
                 Dim MsgBox2 As New MelraRio.MsgBox2
                 MsgReturn = MsgBox2.View
 
-                ' mShared.MyMainWindow becomes the owner only when Owner is Nothing and that
-                ' window is loaded. A window that is not loaded is never set as owner.
+                ' A given Owner is the owner. Otherwise mShared.MyMainWindow becomes the owner
+                ' when that window is loaded; a window that is not loaded is never set as owner.
                 If Owner Is Nothing Then
                     If mShared.MyMainWindow IsNot Nothing Then
                         If mShared.MyMainWindow.IsLoaded = True Then
                             MsgBox2.Owner = mShared.MyMainWindow
                         End If
                     End If
+                Else
+                    MsgBox2.Owner = Owner
                 End If
 
                 ' Information has the same value as Asterisk, and Hand has the same value as
@@ -145,10 +147,11 @@ Public Module MsgBox2Module
                 End If
                 MsgReturn.Message = Message
 
-                ' For the same reason, an empty FooterMessage counts as absent and is not
-                ' assigned.
+                ' For the same reason, an empty FooterMessage counts as absent: it is not
+                ' assigned and the footer stays hidden.
                 If FooterMessage <> Nothing Then
                     MsgReturn.FooterMessage = FooterMessage
+                    MsgReturn.bFooterIsVisible = True
                 End If
 
                 ' Each MessageBoxButton value shows one set of buttons. OK shows OK, OKCancel
