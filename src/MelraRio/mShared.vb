@@ -288,9 +288,9 @@ Public Module mShared
 			' is missing.
 			Dim nStart As Integer = InStr(sRet, "{GetFileHash:", CompareMethod.Text) + Len("{GetFileHash:") - 1
 			Dim nEnd As Integer = InStr(nStart, sRet, "}", CompareMethod.Text)
-			Dim sX1 As String = sRet.Substring(nStart, nEnd - nStart - 1)
-			If File.Exists(sX1) Then
-				sRet = Replace(sRet, "{GetFileHash:" & sX1 & "}", RetMd5FileHashBase64(sX1), 1, -1, CompareMethod.Text)
+			Dim sHashFile As String = sRet.Substring(nStart, nEnd - nStart - 1)
+			If File.Exists(sHashFile) Then
+				sRet = Replace(sRet, "{GetFileHash:" & sHashFile & "}", RetMd5FileHashBase64(sHashFile), 1, -1, CompareMethod.Text)
 			End If
 		End If
 		'{GetFileHash}>
@@ -391,8 +391,7 @@ Public Module mShared
 		Return Nothing
 	End Function
 
-	Public Function Zip(ByVal b() As Byte) As Byte()
-		Dim inData() As Byte = b
+	Public Function Zip(ByVal inData() As Byte) As Byte()
 		Dim outMemoryStream As New MemoryStream()
 		' leaveOpen is True so the memory stream survives disposal of the gzip stream. The gzip
 		' stream is disposed before the bytes are copied out because disposing it flushes the gzip
@@ -401,9 +400,7 @@ Public Module mShared
 			outZStream.Write(inData, 0, inData.Length)
 		End Using
 		outMemoryStream.Position = 0
-		Dim compressedData As Byte() = Nothing
-		Dim ms As New MemoryStream
-		compressedData = New [Byte](outMemoryStream.Length - 1) {}
+		Dim compressedData As Byte() = New [Byte](outMemoryStream.Length - 1) {}
 		outMemoryStream.Read(compressedData, 0, compressedData.Length)
 		' Layout is a 4-byte length of the uncompressed data in machine byte order, followed by
 		' the gzip bytes. For 1000 input bytes on x86 the prefix is E8 03 00 00. UnZip relies on
@@ -416,8 +413,7 @@ Public Module mShared
 	''' <summary>
 	''' Expects a buffer produced by Zip; its first four bytes set the size of the returned array.
 	''' </summary>
-	Public Function UnZip(ByVal b() As Byte) As Byte()
-		Dim gZipBuffer As Byte() = b
+	Public Function UnZip(ByVal gZipBuffer() As Byte) As Byte()
 		Using memstream As New MemoryStream()
 			Dim dataLength As Integer = BitConverter.ToInt32(gZipBuffer, 0)
 			memstream.Write(gZipBuffer, 4, gZipBuffer.Length - 4)
@@ -470,30 +466,30 @@ Public Module mShared
 	Private Const OneTb As Long = OneGb * 1024
 	Private Const OnePb As Long = OneTb * 1024
 	''' <summary>
-	''' Each as* variable holds the value one unit above its name: asTb is in PB and asByte is in
-	''' KB. The thresholds are strictly greater than 1, so 1024 gives "1024B", while 1536 with one
-	''' decimal gives "1.5KB" in the current culture's format.
+	''' Each as* variable holds the value in the unit it names. The thresholds are strictly greater
+	''' than 1, so 1024 gives "1024B", while 1536 with one decimal gives "1.5KB" in the current
+	''' culture's format.
 	''' </summary>
 	Public Function ToPrettySize(ByVal value As Long, Optional ByVal decimalPlaces As Integer = 0, Optional WithSpace As Boolean = False) As String
-		Dim asTb = Math.Round(CDbl(value) / OnePb, decimalPlaces)
-		Dim asGb = Math.Round(CDbl(value) / OneTb, decimalPlaces)
-		Dim asMb = Math.Round(CDbl(value) / OneGb, decimalPlaces)
-		Dim asKb = Math.Round(CDbl(value) / OneMb, decimalPlaces)
-		Dim asByte = Math.Round(CDbl(value) / OneKb, decimalPlaces)
+		Dim asPb = Math.Round(CDbl(value) / OnePb, decimalPlaces)
+		Dim asTb = Math.Round(CDbl(value) / OneTb, decimalPlaces)
+		Dim asGb = Math.Round(CDbl(value) / OneGb, decimalPlaces)
+		Dim asMb = Math.Round(CDbl(value) / OneMb, decimalPlaces)
+		Dim asKb = Math.Round(CDbl(value) / OneKb, decimalPlaces)
 
 		If WithSpace Then
-			Return If(asTb > 1, String.Format("{0} PB", asTb),
-			If(asGb > 1, String.Format("{0} TB", asGb),
-			If(asMb > 1, String.Format("{0} GB", asMb),
-			If(asKb > 1, String.Format("{0} MB", asKb),
-			If(asByte > 1, String.Format("{0} KB", asByte),
+			Return If(asPb > 1, String.Format("{0} PB", asPb),
+			If(asTb > 1, String.Format("{0} TB", asTb),
+			If(asGb > 1, String.Format("{0} GB", asGb),
+			If(asMb > 1, String.Format("{0} MB", asMb),
+			If(asKb > 1, String.Format("{0} KB", asKb),
 			String.Format("{0} B", Math.Round(CDbl(value), decimalPlaces)))))))
 		Else
-			Return If(asTb > 1, String.Format("{0}PB", asTb),
-			If(asGb > 1, String.Format("{0}TB", asGb),
-			If(asMb > 1, String.Format("{0}GB", asMb),
-			If(asKb > 1, String.Format("{0}MB", asKb),
-			If(asByte > 1, String.Format("{0}KB", asByte),
+			Return If(asPb > 1, String.Format("{0}PB", asPb),
+			If(asTb > 1, String.Format("{0}TB", asTb),
+			If(asGb > 1, String.Format("{0}GB", asGb),
+			If(asMb > 1, String.Format("{0}MB", asMb),
+			If(asKb > 1, String.Format("{0}KB", asKb),
 			String.Format("{0}B", Math.Round(CDbl(value), decimalPlaces)))))))
 		End If
 	End Function
@@ -503,8 +499,8 @@ Public Module mShared
 	Public Function FnTrataName(sInput As String) As String
 		' Removes characters Windows forbids in file names, e.g. "a:b?.txt" gives "ab.txt".
 		Dim aInvalidChars() = "\/:*?""<>|".ToCharArray
-		For Each sX1 As Char In aInvalidChars
-			sInput = Replace(sInput, sX1, "", 1, -1, CompareMethod.Text)
+		For Each cInvalid As Char In aInvalidChars
+			sInput = Replace(sInput, cInvalid, "", 1, -1, CompareMethod.Text)
 		Next
 		Return sInput
 	End Function
