@@ -86,8 +86,8 @@ Public Class BrinerenComp
                 CurrentConfig.SetupVersion = "1.0.0.0"
             End If
 
-            ' NewConfig is what gets serialized into the launcher. The assembly attributes at
-            ' 226-232 still read CurrentConfig.
+            ' NewConfig is what gets serialized into the launcher. The assembly attributes written
+            ' further down still read CurrentConfig.
             Dim NewConfig As BrinerenSetupConfig = CurrentConfig.CloneWithoutFileGroup
             Dim ManifestTempPath As String = Nothing
             Dim Icon As String = Nothing
@@ -96,8 +96,8 @@ Public Class BrinerenComp
                 NewConfig.IsInUnInstallMode = True
                 NewConfig.IsInInstallMode = False
                 ' When this runs inside an installer, the uninstaller takes MelraRio.dll from that
-                ' installer's own resources. GeneratedAsm is set at 333 when a debug build runs
-                ' in-process.
+                ' installer's own resources. GeneratedAsm is set after compiling when a debug build
+                ' runs in-process.
                 If GeneratedAsm Is Nothing Then 'a referencia para esse instalador no desinstalador 
                     GeneratedAsm = System.Reflection.Assembly.GetEntryAssembly
                 End If
@@ -177,9 +177,7 @@ Public Class BrinerenComp
                     Dim IconPath As String = TempDir & "\icon.ico"
                     Using ms As New MemoryStream()
                         str.CopyTo(ms)
-                        Dim g = ms.ToArray
-                        g = UnZip(g)
-                        File.WriteAllBytes(IconPath, g)
+                        File.WriteAllBytes(IconPath, UnZip(ms.ToArray))
                     End Using
                     NewConfig.AppIcon = IconPath
                 End If
@@ -212,9 +210,7 @@ Public Class BrinerenComp
                         ' Params, and the quotes keep a path with spaces in one option.
                         Icon = "/win32icon:""" & NewConfig.AppIcon & """ "
                         If bUninstallCreation = False Then
-                            Dim aIcon = File.ReadAllBytes(NewConfig.AppIcon)
-                            aIcon = Zip(aIcon)
-                            File.WriteAllBytes(TempDir & "\Icon.ico", aIcon)
+                            File.WriteAllBytes(TempDir & "\Icon.ico", Zip(File.ReadAllBytes(NewConfig.AppIcon)))
                             CParams.EmbeddedResources.Add(TempDir & "\Icon.ico")
                         End If
                     End If
@@ -235,9 +231,9 @@ Public Class BrinerenComp
             End If
             ' When neither option is set, Params is an empty string.
             Dim Params As String = Trim(Trim(Icon) & " " & Trim(ManifestTempPath))
-            Dim OutPutFile As String = Path.GetDirectoryName(NewConfig.OutPutFile)
-            If Not Directory.Exists(OutPutFile) Then
-                Directory.CreateDirectory(OutPutFile)
+            Dim OutPutDir As String = Path.GetDirectoryName(NewConfig.OutPutFile)
+            If Not Directory.Exists(OutPutDir) Then
+                Directory.CreateDirectory(OutPutDir)
             End If
             ' An existing output file is removed before compiling to the same path.
             If File.Exists(NewConfig.OutPutFile) Then File.Delete(NewConfig.OutPutFile)
@@ -246,7 +242,7 @@ Public Class BrinerenComp
             CParams.GenerateExecutable = True
             CParams.IncludeDebugInformation = CommandArgs.DebugInstaller
             CParams.OutputAssembly = NewConfig.OutPutFile
-            ' Must match the module name written at 235.
+            ' Must match the module name written below.
             CParams.MainClass = "Mod1"
 
             Dim sb As New Text.StringBuilder("")
@@ -257,9 +253,7 @@ Public Class BrinerenComp
             sb.Append("Imports System.Runtime.InteropServices" & vbNewLine)
             Dim SerializePath As String = TempDir & "\Config.bin"
             ' Embedded gzipped under the resource name Config.bin, which comes from the file name.
-            Dim CfbBin = XML.NewSerialize(NewConfig)
-            Dim CfgBinGzip = Zip(CfbBin)
-            File.WriteAllBytes(SerializePath, CfgBinGzip)
+            File.WriteAllBytes(SerializePath, Zip(XML.NewSerialize(NewConfig)))
             CParams.EmbeddedResources.Add(SerializePath)
             If CommandArgs.bDebug Then
                 If bUninstallCreation Then
@@ -388,7 +382,7 @@ Public Class BrinerenComp
             Else
                 If Not bUninstallCreation AndAlso CommandArgs.DebugInstaller Then
                     ' Runs the compiled installer in this process. GeneratedAsm is kept so an
-                    ' uninstaller built from that run takes MelraRio.dll from it (81).
+                    ' uninstaller built from that run takes MelraRio.dll from it.
                     GeneratedAsm = CResults.CompiledAssembly
                     CResults.CompiledAssembly.EntryPoint.Invoke(Nothing, Nothing)
                 End If
@@ -424,8 +418,8 @@ Public Class BrinerenComp
                         NewFileOrganizer.Dirs.Add(dirs)
                     Next
                     For Each Item In FileGroup.Files
-                        ' Wildcards are expanded only in the named folder. Subfolders are added at
-                        ' 388 unless TopOnly is set.
+                        ' Wildcards are expanded only in the named folder. Subfolders are added
+                        ' below unless TopOnly is set.
                         If Item.Name.Contains("*") Then
                             Dim FileFilter As String = Path.GetFileName(Item.Name)
                             Dim DirFound As String = Path.GetDirectoryName(Item.Name)
@@ -447,8 +441,8 @@ Public Class BrinerenComp
                                     ' GAC paths are built for this item's files only, not for
                                     ' files of earlier items of the same group.
                                     For Each dr In NewFileOrganizer.Dirs
-                                        For Each FiltADD In Files
-                                            Dim CheckToAdd As String = IO.Path.Combine(dr, IO.Path.GetFileName(FiltADD))
+                                        For Each FoundFile In Files
+                                            Dim CheckToAdd As String = IO.Path.Combine(dr, IO.Path.GetFileName(FoundFile))
                                             ' The comparison ignores case, so each path is added
                                             ' once.
                                             If Not CurrentConfig.GACRegister.Any(Function(x) LCase(x) = LCase(CheckToAdd)) Then
@@ -458,8 +452,7 @@ Public Class BrinerenComp
                                     Next
                                 End If
                                 ' Subfolders are added to ListaFilesToZip before this group's own
-                                ' organizer (430), so they come first in the list and get lower fk
-                                ' numbers.
+                                ' organizer, so they come first in the list and get lower fk numbers.
                                 If Item.TopOnly = False Then
                                     Dim getDirs = Directory.GetDirectories(DirFound)
                                     For Each DirFound In getDirs
@@ -520,16 +513,16 @@ Public Class BrinerenComp
     ''' mirrored below targetDirs. A missing filter means *.*.
     ''' </summary>
     Private Sub AddSubDirAndFiles(ByVal sDirToAdd As String, ByVal targetDirs As List(Of String), ByVal sFilesExtension As String, ByVal ListToAdd As List(Of FileOrganizer))
-        Dim z As New FileOrganizer()
-        targetDirs.ForEach(Sub(x) z.Dirs.Add(x))
+        Dim NewFileOrganizer As New FileOrganizer()
+        targetDirs.ForEach(Sub(x) NewFileOrganizer.Dirs.Add(x))
         If sFilesExtension = Nothing Then sFilesExtension = "*.*"
         Dim files As String() = Directory.GetFiles(sDirToAdd, sFilesExtension, SearchOption.TopDirectoryOnly)
         For Each file In files
-            z.Source.Add(file)
+            NewFileOrganizer.Source.Add(file)
         Next
         ' Folders without matching files are not added, but their subfolders are still searched.
-        If z.Source.Count > 0 AndAlso z.Dirs.Count > 0 Then
-            ListToAdd.Add(z)
+        If NewFileOrganizer.Source.Count > 0 AndAlso NewFileOrganizer.Dirs.Count > 0 Then
+            ListToAdd.Add(NewFileOrganizer)
         End If
         Dim getDirs = Directory.GetDirectories(sDirToAdd)
         For Each DirFound In getDirs
@@ -539,7 +532,7 @@ Public Class BrinerenComp
             ' A path ending in "\" splits into an empty last part, so the part before it is the
             ' folder name, e.g. "C:\a\b\" gives "b".
             If TempDirname = Nothing Then TempDirname = sp(sp.Length - 2)
-            z.Dirs.ForEach(Sub(x) listOfDirPath.Add(x & "\" & TempDirname))
+            NewFileOrganizer.Dirs.ForEach(Sub(x) listOfDirPath.Add(x & "\" & TempDirname))
             AddSubDirAndFiles(DirFound, listOfDirPath, sFilesExtension, ListToAdd)
         Next
     End Sub
