@@ -14,7 +14,6 @@ Public Class MainWindowModel
     Dim CurLicencePage As LicencePage
     Dim CurPasswordPage As PasswordPage
     Dim CurFilesPage As FilesPage
-    Dim sFileLog As String
 
     Public Property AppName() As String
         Get
@@ -177,14 +176,14 @@ Public Class MainWindowModel
     Private m_Licence As System.Windows.Documents.FlowDocument
     Public Property bLoadLicence As Boolean
         Get
-            Return m_bHasLicence
+            Return m_bLoadLicence
         End Get
         Set(value As Boolean)
-            m_bHasLicence = value
+            m_bLoadLicence = value
             Notify("bLoadLicence")
         End Set
     End Property
-    Private m_bHasLicence As Boolean = True
+    Private m_bLoadLicence As Boolean = True
     Public Property Password() As String
         Get
             Return m_Password
@@ -357,10 +356,9 @@ Public Class MainWindowModel
             End If
 
         ElseIf CurrentPageControl = enPages.FilesPage AndAlso bInstallSucess Then
-            Dim MyDispatcher As Dispatcher = MyMainWindow.Dispatcher
-            MyDispatcher.BeginInvoke(Sub()
-                                         MyMainWindow.Close()
-                                     End Sub)
+            MyMainWindow.Dispatcher.BeginInvoke(Sub()
+                                                    MyMainWindow.Close()
+                                                End Sub)
         End If
         acFixButtons()
 
@@ -424,14 +422,11 @@ Public Class MainWindowModel
             bAvancarIsEnabled = False
         End If
 
+        ButtonAvancarIsEnabled = bAvancarIsEnabled
         ' Back is offered only on the licence and password pages. Cancel stays enabled everywhere
         ' here.
-        Dim bVoltarIsEnabled As Boolean = (CurrentPageControl = enPages.LicencePage OrElse CurrentPageControl = enPages.PasswordPage)
-        Dim bCancelarIsEnabled As Boolean = True
-
-        ButtonAvancarIsEnabled = bAvancarIsEnabled
-        ButtonVoltarIsEnabled = bVoltarIsEnabled
-        ButtonCancelarIsEnabled = bCancelarIsEnabled
+        ButtonVoltarIsEnabled = (CurrentPageControl = enPages.LicencePage OrElse CurrentPageControl = enPages.PasswordPage)
+        ButtonCancelarIsEnabled = True
     End Sub
     Public Sub acCancel()
         ' CancelRequested is True only while Close runs synchronously through Invoke, and it is
@@ -608,7 +603,7 @@ Public Class MainWindowModel
                 Console.WriteLine(Message)
                 acLog(Message)
                 TextLog &= Message & vbCrLf
-                Dim bpub As New System.EnterpriseServices.Internal.Publish()
+                Dim oPublish As New System.EnterpriseServices.Internal.Publish()
                 For Each deletefile In CurrentConfig.InstallDeleteFiles
                     deletefile.Name = FnTrataTags(deletefile.Name)
                     ' Wildcards are supported only in the last path segment, and that segment
@@ -628,7 +623,7 @@ Public Class MainWindowModel
                                         ' GacRemove reads the assembly at this path, so it must
                                         ' run before the file is deleted. Errors are ignored so
                                         ' that a file not in the GAC is still deleted.
-                                        bpub.GacRemove(sFoundFile)
+                                        oPublish.GacRemove(sFoundFile)
                                     Catch ex As Exception
 
                                     End Try
@@ -640,7 +635,7 @@ Public Class MainWindowModel
                     Else
                         If deletefile.GACRegister Then
                             Try
-                                bpub.GacRemove(deletefile.Name)
+                                oPublish.GacRemove(deletefile.Name)
                             Catch ex As Exception
 
                             End Try
@@ -788,7 +783,7 @@ Public Class MainWindowModel
                 End If
                 If CurrentConfig.GACRegister?.Count > 0 Then
                     Dim sFile As String
-                    Dim bpub2 As New System.EnterpriseServices.Internal.Publish()
+                    Dim oPublish As New System.EnterpriseServices.Internal.Publish()
                     For iGac As Integer = 0 To CurrentConfig.GACRegister.Count - 1
                         sFile = FnTrataTags(CurrentConfig.GACRegister.Item(iGac))
                         ' The resolved path is stored back into the list that uninstall later
@@ -797,7 +792,7 @@ Public Class MainWindowModel
                         If IO.File.Exists(sFile) Then
                             Try
                                 TextLog &= "Registrando DLL: " & Path.GetFileName(sFile).Replace("DevExpress", "Jallavel")
-                                bpub2.GacInstall(sFile)
+                                oPublish.GacInstall(sFile)
                                 TextLog &= " - OK" & vbCrLf
                             Catch ex As Exception
                                 TextLog &= " - ERRO" & vbCrLf
@@ -1244,11 +1239,11 @@ Public Class MainWindowModel
 
 1102:
                     Using zip As ZipArchive = New ZipArchive(myStream, ZipArchiveMode.Read)
-                        For Each InstallFiles In CurrentConfig.InstallFiles
+                        For Each InstallFile In CurrentConfig.InstallFiles
                             lst.Clear()
 
 1103:
-                            Dim aPaths As String() = InstallFiles.Dirs.Split(";")
+                            Dim aPaths As String() = InstallFile.Dirs.Split(";")
                             For Each sFolderName As String In aPaths
                                 lst.Add(FnTrataTags(sFolderName))
                             Next
@@ -1283,10 +1278,10 @@ Public Class MainWindowModel
 1105:
                             For Each entry As ZipArchiveEntry In zip.Entries
                                 ' An entry is selected when its folder inside the archive equals
-                                ' InstallFiles.File, so File names an archive folder, not a single
+                                ' InstallFile.File, so File names an archive folder, not a single
                                 ' file. Entries at the archive root have an empty folder name, and
                                 ' that also matches a File of Nothing under VB string comparison.
-                                If Path.GetDirectoryName(entry.FullName) = InstallFiles.File Then
+                                If Path.GetDirectoryName(entry.FullName) = InstallFile.File Then
                                     For Each sTargetPath In lst
                                         ' The extraction thread spins here while bPauseRequested
                                         ' is set, and resumes on the next entry once it is
@@ -1409,11 +1404,8 @@ Public Class MainWindowModel
             If File.Exists(sFile) Then File.Delete(sFile)
         Catch ex As Exception
             MsgErr("acDeleteFile", ex, "ST: " & ex.StackTrace, IDEMode)
-            Dim Result As Integer = MsgQuestion("Não foi possível excluir o arquivo: " & sFile & "!" & vbCrLf & vbCrLf & "Deseja tentar novamente?", "Limpeza")
-            ' The result is compared with vbYes as an integer. This matches MessageBoxResult.Yes,
-            ' which has the same value, 6. Every Yes adds another level of recursion and another
-            ' prompt.
-            If Result = vbYes Then
+            ' Every Yes adds another level of recursion and another prompt.
+            If MsgQuestion("Não foi possível excluir o arquivo: " & sFile & "!" & vbCrLf & vbCrLf & "Deseja tentar novamente?", "Limpeza") = System.Windows.MessageBoxResult.Yes Then
                 acDeleteFile(sFile)
             End If
         End Try
@@ -1464,10 +1456,9 @@ Public Class MainWindowModel
             End If
         Catch ex As Exception
             MsgErr("acDeleteFolder", ex, "ST: " & ex.StackTrace, IDEMode)
-            Dim Result As Integer = MsgQuestion("Não foi possível excluir a pasta: " & sFolder & "!" & vbCrLf & vbCrLf & "Deseja tentar novamente?", "Limpeza")
             ' Retries keep the same bIgnoreFiles mode and repeat for as long as the user answers
             ' Yes.
-            If Result = vbYes Then
+            If MsgQuestion("Não foi possível excluir a pasta: " & sFolder & "!" & vbCrLf & vbCrLf & "Deseja tentar novamente?", "Limpeza") = System.Windows.MessageBoxResult.Yes Then
                 acDeleteFolder(sFolder, bIgnoreFiles)
             End If
         End Try
@@ -1589,13 +1580,13 @@ Public Class MainWindowModel
                 Message = "Removendo registro de DLL's NET"
                 TextLog &= Message & vbCrLf
                 Dim sFile As String
-                Dim bpub As New System.EnterpriseServices.Internal.Publish()
+                Dim oPublish As New System.EnterpriseServices.Internal.Publish()
                 For iGac As Integer = 0 To CurrentConfig.GACRegister.Count - 1
                     sFile = FnTrataTags(CurrentConfig.GACRegister.Item(iGac))
                     CurrentConfig.GACRegister(iGac) = sFile
                     If File.Exists(sFile) Then
                         Try
-                            bpub.GacRemove(sFile) 'Aqui ele já remove a referencia e desistala a DLL do GAC
+                            oPublish.GacRemove(sFile) 'Aqui ele já remove a referencia e desistala a DLL do GAC
                         Catch ex As Exception
                             MsgErr("GACRemove", ex, "DLL: " & sFile)
                         End Try
@@ -1620,8 +1611,8 @@ Public Class MainWindowModel
                                     If reg IsNot Nothing Then
 
                                         Using reg
-                                            For Each sKey In RK.Values
-                                                reg.DeleteValue(sKey.Name, False)
+                                            For Each regValue In RK.Values
+                                                reg.DeleteValue(regValue.Name, False)
                                             Next
                                             ' With KeyPreserve set, only the listed values are
                                             ' removed and the key itself stays.
@@ -1638,8 +1629,8 @@ Public Class MainWindowModel
                         reg = Registry.LocalMachine.OpenSubKey(sSubKey, True)
                         If reg IsNot Nothing Then
                             Using reg
-                                For Each sKey In RK.Values
-                                    reg.DeleteValue(sKey.Name, False)
+                                For Each regValue In RK.Values
+                                    reg.DeleteValue(regValue.Name, False)
                                 Next
                                 If Not RK.KeyPreserve Then Registry.LocalMachine.DeleteSubKey(sSubKey)
                             End Using
@@ -1661,8 +1652,8 @@ Public Class MainWindowModel
                                     If reg IsNot Nothing Then
 
                                         Using reg
-                                            For Each sKey In RK.Values
-                                                reg.DeleteValue(sKey.Name, False)
+                                            For Each regValue In RK.Values
+                                                reg.DeleteValue(regValue.Name, False)
                                             Next
                                             If Not RK.KeyPreserve Then baseKey.DeleteSubKey(sSubKey)
                                         End Using
@@ -1673,8 +1664,8 @@ Public Class MainWindowModel
                         reg = Registry.CurrentUser.OpenSubKey(sSubKey, True)
                         If reg IsNot Nothing Then
                             Using reg
-                                For Each sKey In RK.Values
-                                    reg.DeleteValue(sKey.Name, False)
+                                For Each regValue In RK.Values
+                                    reg.DeleteValue(regValue.Name, False)
                                 Next
                                 If Not RK.KeyPreserve Then Registry.CurrentUser.DeleteSubKey(sSubKey)
                             End Using
