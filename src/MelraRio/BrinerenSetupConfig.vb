@@ -392,18 +392,18 @@ Public Class BrinerenSetupConfig
     ''' BrinerenSetupConfig's own properties, so any property found only on a derived type is skipped.
     ''' </summary>
     Function CloneWithoutFileGroup() As BrinerenSetupConfig
-        Dim m_Clone As New BrinerenSetupConfig
-        Dim m_Propes As PropertyInfo() = Me.GetType.GetProperties()
-        For Each p As PropertyInfo In m_Propes
+        Dim oClone As New BrinerenSetupConfig
+        Dim aProperties As PropertyInfo() = Me.GetType.GetProperties()
+        For Each p As PropertyInfo In aProperties
             If p.Name <> "Files" Then
                 For Each s As PropertyInfo In GetType(BrinerenSetupConfig).GetProperties()
                     If p.Name = s.Name Then
-                        s.SetValue(m_Clone, p.GetValue(Me))
+                        s.SetValue(oClone, p.GetValue(Me))
                     End If
                 Next
             End If
         Next
-        Return m_Clone
+        Return oClone
     End Function
     ''' <summary>
     ''' Has no ShouldSerialize method, so it is written in every mode, as an empty element when the
