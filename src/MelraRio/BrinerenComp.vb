@@ -9,7 +9,7 @@ Imports System.IO.Compression
 Public Class BrinerenComp
     Dim CResults As CompilerResults
     Dim CParams As CompilerParameters
-    Dim providerOptions = New Dictionary(Of String, String)
+    Dim providerOptions As New Dictionary(Of String, String)
     Dim CodeProvider As VBCodeProvider
     Public bUninstallCreation As Boolean 'se true, indica que é a geração do programa de desinstalação de um instalador
     Property CompilerErrors As CompilerErrorCollection = New CompilerErrorCollection
