@@ -138,10 +138,10 @@ Public Class BrinerenComp
                                 ' 1..n without gaps.
                                 If Fi.Source.Count Then ' solo presentar la información de cada fichero si hay algo que archivar
                                     fk += 1
-                                    Dim Tf As New BrinerenFilesInstall
+                                    Dim InstallFile As New BrinerenFilesInstall
                                     ' fk links this InstallFiles entry to the zip folder "fk\"
                                     ' holding its files.
-                                    Tf.File = fk
+                                    InstallFile.File = fk
                                     Dim DString As String = Nothing
                                     For Each itm In Fi.Dirs
                                         DString &= itm & ";"
@@ -149,8 +149,8 @@ Public Class BrinerenComp
                                     ' Needs at least one target dir. With none, DString stays
                                     ' Nothing and .Length throws.
                                     DString = Left(DString, DString.Length - 1)
-                                    Tf.Dirs = DString
-                                    NewConfig.InstallFiles.Add(Tf)
+                                    InstallFile.Dirs = DString
+                                    NewConfig.InstallFiles.Add(InstallFile)
                                     For Each Filetoadd In Fi.Source
                                         FS.CreateEntryFromFile(Filetoadd, fk & "\" & Path.GetFileName(Filetoadd))
                                         Linha += 1
